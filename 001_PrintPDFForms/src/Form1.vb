@@ -118,7 +118,7 @@ Public Class Form1
                 TextBox1.Text += Environment.NewLine
             Next i
         End If
-        Dim WorkingDir As New PrintToPDF.Class1
+        Dim WorkingDir As New PrintToPDF.TaxFormFiller
         ' When the data file is missing, the empty 2x2 array from the top is passed on.
         WorkingDir.FillFormONIFTA(strArray)
         Me.Close()

@@ -553,8 +553,8 @@ Public Class TaxFormFiller
         Dim pdf As New iTextSharp.text.pdf.PdfReader(destinationFolder)
         ' Create a StringBuilder object.
         Dim sb As New StringBuilder()
-        ' Create a DictionaryEntry object.
-        Dim myDict As DictionaryEntry
+        ' Fields maps each field name to its item.
+        Dim myDict As KeyValuePair(Of String, iTextSharp.text.pdf.AcroFields.Item)
         'Iterate through all fields.
         For Each myDict In pdf.AcroFields.Fields
             'List the field name.
@@ -574,8 +574,8 @@ Public Class TaxFormFiller
         Dim pdf As New iTextSharp.text.pdf.PdfReader(destinationFolder)
         ' Create a StringBuilder object.
         Dim sb As New StringBuilder()
-        ' Create a DictionaryEntry object.
-        Dim myDict As DictionaryEntry
+        ' Fields maps each field name to its item.
+        Dim myDict As KeyValuePair(Of String, iTextSharp.text.pdf.AcroFields.Item)
         'Iterate through all fields.
         For Each myDict In pdf.AcroFields.Fields
             'List the field name.
