@@ -6,10 +6,9 @@ Imports System.Reflection
 Public Class Form1
     Public myDataPath As String
     ''' <summary>
-    ''' CodeBase is a file URI, so the directory comes back as "file:\C:\..."; dropping the first 6
-    ''' characters leaves a plain local path.
+    ''' CodeBase is a file URI; the folder of its local path is the program's folder.
     ''' </summary>
-    Public myAppPath = Microsoft.VisualBasic.Right(Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase), Len(Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase)) - 6)
+    Public myAppPath = Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase).LocalPath)
     ''' <summary>
     ''' myDataPath is still Nothing when this runs; Form1_Load sets FormRegistration later.
     ''' </summary>
@@ -127,7 +126,7 @@ Public Class Form1
 
     End Sub
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim FormSettingFilePath = Microsoft.VisualBasic.Right(Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase), Len(Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase)) - 6) + "\PrintSetting.txt"
+        Dim FormSettingFilePath = Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase).LocalPath) + "\PrintSetting.txt"
         Dim sr As StreamReader = File.OpenText(FormSettingFilePath)
 
         myDataPath = sr.ReadToEnd()

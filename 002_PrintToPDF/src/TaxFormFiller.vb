@@ -46,9 +46,8 @@ Public Class TaxFormFiller
     ''' </summary>
     Sub FillFormONIFTA(ByVal TaxArray As Array)
 
-        ' CodeBase is a file URI, so GetDirectoryName returns the folder with a "file:\" prefix.
-        ' Dropping the leftmost six characters leaves a plain drive path.
-        Dim destinationFolder As String = Right(Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase), Len(Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase)) - 6)
+        ' CodeBase is a file URI; the folder of its local path is the program's folder.
+        Dim destinationFolder As String = Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase).LocalPath)
         On Error Resume Next ' Stops error to see if file is open
         ' The merged file is later written with FileMode.OpenOrCreate, which does not truncate, so
         ' the old combined file has to be removed first. Errors from missing or locked files are
