@@ -559,7 +559,8 @@ Public Class TaxFormFiller
             'List the field name.
             sb.Append(myDict.Key.ToString() + System.Environment.NewLine)
         Next
-        Dim s As Object = sb.ToString()
+        textBox1.Text = sb.ToString()
+        textBox1.SelectionStart = 0
 
     End Sub
 
@@ -584,11 +585,7 @@ Public Class TaxFormFiller
         textBox1.SelectionStart = 0
     End Sub
 
-    Public Function MessageBox()
-    End Function
-
-    Public Function textBox1()
-    End Function
+    Public textBox1 As New TextBox
 
 #End Region
 
