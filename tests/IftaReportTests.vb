@@ -14,15 +14,20 @@ Public Class IftaReportTests
     Private Shared ReadOnly Year As String = CStr(Date.Today.Year + 1)
     Private Shared ReadOnly Sample As String = File.ReadAllText(Path.Combine(AppFolder, "AcmeHaul_4Q2027_report.tax"))
 
-    ''' <summary>Hands the report over as the IFTA program does and returns the merged PDF.</summary>
-    Private Shared Function RunReport(report As String) As String
-        Dim folder = Path.Combine(AppFolder, "AcmeHaul", Period)
+    ' Form1's TextBox1, as the last hand-over left it.
+    Private Shared Shown As String
+
+    Private Shared Function Merged(quarter As String) As String
+        Return Path.Combine(AppFolder, "AcmeHaul", quarter, "AcmeHaul_" & quarter & "_Ontario.pdf")
+    End Function
+
+    ''' <summary>Hands the report over as the IFTA program does; returns what Form1_Load raised.</summary>
+    Private Shared Function HandOver(report As String, quarter As String) As List(Of Exception)
+        Dim folder = Path.GetDirectoryName(Merged(quarter))
         Directory.CreateDirectory(folder)
-        Dim reportPath = Path.Combine(folder, "AcmeHaul_" & Period & "_report.tax")
+        Dim reportPath = Path.Combine(folder, "AcmeHaul_" & quarter & "_report.tax")
         File.WriteAllText(reportPath, report)
         File.WriteAllText(Path.Combine(AppFolder, "PrintSetting.txt"), reportPath.Replace("/", "\") & vbCrLf & "False" & vbCrLf)
-        Dim merged = Path.Combine(folder, "AcmeHaul_" & Period & "_Ontario.pdf")
-        File.Delete(merged)
 
         Dim failures As New List(Of Exception)
         Dim handler As ThreadExceptionEventHandler = Sub(sender, e) failures.Add(e.Exception)
@@ -34,17 +39,47 @@ Public Class IftaReportTests
                 Catch ex As ObjectDisposedException
                     ' Mono's Form.SetVisibleCore after a Load that ended the form.
                 End Try
+                Shown = form.Controls.Find("TextBox1", True).Single().Text
             End Using
         Finally
             RemoveHandler Application.ThreadException, handler
         End Try
-        ' Form1 leaves its readers of PrintSetting.txt and the report open until the program ends.
+        ' iTextSharp.LGPLv2.Core leaves the files it wrote open until they are finalized.
         GC.Collect()
         GC.WaitForPendingFinalizers()
+        Return failures
+    End Function
+
+    ''' <summary>Runs the report for the quarter (by default Period) and returns the merged PDF.</summary>
+    Private Shared Function RunReport(report As String, Optional quarter As String = Nothing) As String
+        quarter = If(quarter, Period)
+        Dim pdf = Merged(quarter)
+        If File.Exists(pdf) Then File.Delete(pdf)
+        Dim failures = HandOver(report, quarter)
         ' Only the opener of the finished PDF may fail: Mono cannot shell-execute a document.
         Assert.All(failures, Sub(ex) Assert.IsType(Of ComponentModel.Win32Exception)(ex))
-        Assert.True(File.Exists(merged), merged)
-        Return merged
+        Assert.True(File.Exists(pdf), pdf)
+        Return pdf
+    End Function
+
+    ''' <summary>Runs the action, answering each message box it shows; returns their count.</summary>
+    Private Shared Function AnswerPrompts(answer As DialogResult, action As Action) As Integer
+        Dim count = 0
+        Using timer As New Windows.Forms.Timer With {.Interval = 300}
+            AddHandler timer.Tick, Sub()
+                                       For Each box In Application.OpenForms.OfType(Of Form)().Where(Function(f) Not TypeOf f Is Form1).ToList()
+                                           count += 1
+                                           box.Controls.OfType(Of Button)().First(Function(b) b.Text = answer.ToString()).PerformClick()
+                                       Next
+                                   End Sub
+            timer.Start()
+            action()
+        End Using
+        Return count
+    End Function
+
+    Private Shared Function Jurisdictions(count As Integer) As String
+        Return String.Concat(Enumerable.Range(0, count).Select(Function(k) "X" & ChrW(65 + k) & vbTab & "Diesel" & vbTab & "100" & vbTab & "100" & vbTab & vbTab & "34" & vbTab & "34" & vbTab & "0" & vbTab & "0.150" & vbTab & "0.00" & vbTab & "0.00" & vbTab & "0.00" & vbLf))
     End Function
 
     Private Shared Function PageText(pdf As String, page As Integer) As String
@@ -103,8 +138,7 @@ Public Class IftaReportTests
 
     <Fact>
     Public Sub MoreThanEighteenJurisdictionsGoOnPageThree()
-        Dim extra = String.Concat(Enumerable.Range(0, 17).Select(Function(k) "X" & ChrW(65 + k) & vbTab & "Diesel" & vbTab & "100" & vbTab & "100" & vbTab & vbTab & "34" & vbTab & "34" & vbTab & "0" & vbTab & "0.150" & vbTab & "0.00" & vbTab & "0.00" & vbTab & "0.00" & vbLf))
-        Dim merged = RunReport(Sample.Replace("Totals" & vbTab, extra & "Totals" & vbTab))
+        Dim merged = RunReport(Sample.Replace("Totals" & vbTab, Jurisdictions(17) & "Totals" & vbTab))
         Assert.Equal(3, PageCount(merged))
         Dim page2 = PageText(merged, 2)
         Assert.Matches("D\s+XO\s", page2)
@@ -114,6 +148,54 @@ Public Class IftaReportTests
         Assert.Matches("D\s+XP\s+100\s+100\s+34\s+34\s+0\s+1500\s", page3)
         Assert.Matches("D\s+XQ\s", page3)
         Assert.Matches("Totals\s+70000\s+70000\s+23728\s+23728\s+0\s+464.92\s+3.10\s+468.02", page3)
+    End Sub
+
+    <Fact>
+    Public Sub EighteenJurisdictionsKeepTheirTotalsOnPageTwo()
+        Dim merged = RunReport(Sample.Replace("Totals" & vbTab, Jurisdictions(15) & "Totals" & vbTab))
+        Assert.Equal(2, PageCount(merged))
+        Assert.Matches("Totals\s+70000\s+70000\s+23728\s+23728\s+0\s+464.92\s+3.10\s+468.02", PageText(merged, 2))
+    End Sub
+
+    <Fact>
+    Public Sub WindowsLineEndingsGiveTheSameRows()
+        RunReport(Sample)
+        Dim rows = Shown
+        RunReport(Sample.Replace(vbLf, vbCrLf))
+        Assert.Equal(rows, Shown)
+    End Sub
+
+    <Fact>
+    Public Sub FailedMergeIsReportedAndNothingOpened()
+        Dim pdf = Merged("2Q" & Year)
+        Directory.CreateDirectory(pdf)
+        Dim failure = Assert.Single(HandOver(Sample, "2Q" & Year))
+        Assert.IsType(Of UnauthorizedAccessException)(failure)
+    End Sub
+
+    <Fact>
+    Public Sub LatePenaltyIsFivePercentToTheCent()
+        Dim late = "4Q" & (Date.Today.Year - 2)
+        Dim merged As String = Nothing
+        Assert.Equal(1, AnswerPrompts(DialogResult.Yes, Sub() merged = RunReport(Sample.Replace("464.92", "1234.56"), late)))
+        Dim cover = PageText(merged, 1)
+        Assert.Contains("61.73", RowOf(cover, "PENALTY"))
+        Assert.Contains("1299.39", RowOf(cover, "PAYMENT"))
+    End Sub
+
+    <Fact>
+    Public Sub ReturnPreparedOnItsDueDateIsNotLate()
+        Dim data = New String(5, 12) {}
+        For row = 0 To 5
+            For column = 0 To 12
+                data(row, column) = ""
+            Next
+        Next
+        data(0, 0) = "Diesel" : data(2, 0) = "Totals" : data(3, 9) = "1234.56"
+        data(5, 1) = "OnTime" : data(5, 2) = Period
+        data(5, 3) = Date.Today.ToShortDateString() : data(5, 4) = data(5, 3) : data(5, 5) = data(5, 3)
+        Directory.CreateDirectory(Path.Combine(AppFolder, "OnTime", Period))
+        Assert.Equal(0, AnswerPrompts(DialogResult.Yes, Sub() Assert.Throws(Of ComponentModel.Win32Exception)(Sub() Call New PrintToPDF.TaxFormFiller().FillFormONIFTA(data))))
     End Sub
 
     <Fact>
@@ -130,8 +212,8 @@ Public Class IftaReportTests
     End Sub
 
     <Fact>
-    Public Sub TooShortRateKeepsThePreviousRate()
+    Public Sub TooShortRateIsShownAsItStands()
         Dim schedule = PageText(RunReport(Sample.Replace(vbTab & "0.202" & vbTab, vbTab & "0" & vbTab)), 2)
-        Assert.Matches("D\s+QC\s.*\s1430\s+862.74", schedule)
+        Assert.Matches("D\s+QC\s.*\s0\s+862.74", schedule)
     End Sub
 End Class

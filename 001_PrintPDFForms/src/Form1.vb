@@ -25,12 +25,12 @@ Public Class Form1
             ' Open the file to read from. 
             Dim sr As StreamReader = File.OpenText(myDataPath)
             Dim LocalString As String = sr.ReadToEnd()
+            sr.Close()
 
             Dim sArray() As String
             Dim sArray1() As String
-            ' Splits on the carriage return only, so every row after the first keeps a leading
-            ' line feed.
-            sArray = LocalString.Split(CChar(Environment.NewLine))
+            ' Rows end in CR LF or in LF alone.
+            sArray = LocalString.Split(New String() {vbCrLf, vbLf}, StringSplitOptions.None)
             Dim FileAryJurisdiction As Long
             FileAryJurisdiction = UBound(sArray)
             sArray1 = sArray(0).Split(CChar(vbTab))
@@ -130,6 +130,7 @@ Public Class Form1
         Dim sr As StreamReader = File.OpenText(FormSettingFilePath)
 
         myDataPath = sr.ReadToEnd()
+        sr.Close()
         ' Holds the position of "False" in the settings text as a string, or "0" when it is
         ' absent.
         FormRegistration = InStr(myDataPath, "False")

@@ -92,7 +92,7 @@ Public Class TaxFormFiller
 
         Dim icardNumberIndex As Integer
         Dim PlusFlag As Short = 0
-        Dim Penalty As Long
+        Dim Penalty As Double
         pdfStamper03 = New iTextSharp.text.pdf.PdfStamper(pdfReader03, New FileStream(sPDFOut03, FileMode.Create))
         pdfFormFields03 = pdfStamper03.AcroFields
         ' Layout this method depends on. Row 0 holds the fuel type and company details. Row
@@ -142,18 +142,16 @@ Public Class TaxFormFiller
 
         pdfFormFields01.SetField("TAXDUE", TaxArray(iRecCount - 2, 9))
 
-        ' Penalty is a Long, so 5% of the tax is rounded to whole dollars on assignment. Tax of
-        ' 1234.50 gives 61.725, stored as 62. Tax of 800 gives 40, which is raised to the 50
-        ' minimum below.
+        ' Penalty is 5% of the tax: 1234.56 gives 61.728, printed as 61.73. Tax of 800 gives 40,
+        ' which is raised to the 50 minimum below.
         Penalty = TaxArray(iRecCount - 2, 9) * 0.05 ' Add $50.00 if it went past the due date.
 
         If Penalty < 50 Then
             Penalty = 50
         End If
 
-        ' DateValue gives midnight at the start of the due date, so any time on the due date
-        ' itself already compares as later.
-        If Now > DateValue(TaxArray(iRecCount, 5)) Then
+        ' Late only from the day after the due date.
+        If Today > DateValue(TaxArray(iRecCount, 5)) Then
             If MsgBox("It appears that you may be filing late. The penalty would be $ " & Math.Round(Penalty, 2) & ". Do you want to add this to the total of your return?", vbQuestion + vbYesNo) = vbYes Then
                 pdfFormFields01.SetField("PENALTY", Format(Penalty, "0.00"))
             Else
@@ -201,8 +199,8 @@ Public Class TaxFormFiller
         For icardNumberIndex = 2 To UBound(TaxArray)
             push = TaxArray(icardNumberIndex, 0)
             ' The first row whose column 0 ends with "Totals" fills the sum section of the page
-            ' the list has reached, then ends the loop. It must therefore follow all jurisdiction
-            ' rows.
+            ' the list has reached (a full page keeps its own totals), then ends the loop. It must
+            ' therefore follow all jurisdiction rows.
             If Not push.EndsWith("Totals") Then
                 If icardNumberIndex - 1 < 19 Then
                     pdfFormFields02.SetField("FT" & icardNumberIndex - 1, "D")
@@ -221,12 +219,13 @@ Public Class TaxFormFiller
                     pdfFormFields02.SetField("LITPAID" & icardNumberIndex - 1, TaxArray(icardNumberIndex, 6))
                     pdfFormFields02.SetField("NETLIT" & icardNumberIndex - 1, TaxArray(icardNumberIndex, 7))
                     ' A rate longer than two characters is shown as four decimals with the leading
-                    ' "0." cut off, e.g. 0.143 becomes "0.1430", then "1430". When the test fails,
-                    ' the variable keeps the previous row's rate, or Nothing before any rate was
-                    ' set.
+                    ' "0." cut off, e.g. 0.143 becomes "0.1430", then "1430". A shorter rate is shown
+                    ' as it stands.
                     If Len(TaxArray(icardNumberIndex, 8)) > 2 Then
                         sTaxRate02 = Format(Val(TaxArray(icardNumberIndex, 8)), "0.0000")
                         sTaxRate02 = Right(sTaxRate02, Len(sTaxRate02) - 2)
+                    Else
+                        sTaxRate02 = TaxArray(icardNumberIndex, 8)
                     End If
                     pdfFormFields02.SetField("TR" & icardNumberIndex - 1, sTaxRate02)
 
@@ -259,6 +258,8 @@ Public Class TaxFormFiller
                         If Len(TaxArray(icardNumberIndex, 8)) > 2 Then
                             sTaxRate03 = Format(Val(TaxArray(icardNumberIndex, 8)), "0.0000")
                             sTaxRate03 = Right(sTaxRate03, Len(sTaxRate03) - 2)
+                        Else
+                            sTaxRate03 = TaxArray(icardNumberIndex, 8)
                         End If
 
                         pdfFormFields03.SetField("TR" & icardNumberIndex + PlusFlag - 1, sTaxRate03)
@@ -290,6 +291,8 @@ Public Class TaxFormFiller
                             If Len(TaxArray(icardNumberIndex, 8)) > 2 Then
                                 sTaxRate04 = Format(Val(TaxArray(icardNumberIndex, 8)), "0.0000")
                                 sTaxRate04 = Right(sTaxRate04, Len(sTaxRate04) - 2)
+                            Else
+                                sTaxRate04 = TaxArray(icardNumberIndex, 8)
                             End If
                             pdfFormFields04.SetField("TR" & icardNumberIndex + PlusFlag - 1, sTaxRate04)
 
@@ -320,6 +323,8 @@ Public Class TaxFormFiller
                                 If Len(TaxArray(icardNumberIndex, 8)) > 2 Then
                                     sTaxRate05 = Format(Val(TaxArray(icardNumberIndex, 8)), "0.0000")
                                     sTaxRate05 = Right(sTaxRate05, Len(sTaxRate05) - 2)
+                                Else
+                                    sTaxRate05 = TaxArray(icardNumberIndex, 8)
                                 End If
                                 pdfFormFields05.SetField("TR" & icardNumberIndex + PlusFlag - 1, sTaxRate05)
                                 pdfFormFields05.SetField("TAXDUE" & icardNumberIndex + PlusFlag - 1, TaxArray(icardNumberIndex, 9))
@@ -332,7 +337,7 @@ Public Class TaxFormFiller
                 End If
             Else
                 'Add totals for Sum Section
-                If icardNumberIndex - 1 < 19 Then
+                If icardNumberIndex - 1 < 20 Then
                     pdfFormFields02.SetField("SKMTOT", TaxArray(icardNumberIndex, 2))
                     pdfFormFields02.SetField("SKMTAX", TaxArray(icardNumberIndex, 3))
                     pdfFormFields02.SetField("SLITTAX", TaxArray(icardNumberIndex, 5))
@@ -343,7 +348,7 @@ Public Class TaxFormFiller
                     pdfFormFields02.SetField("STOTALDUE", TaxArray(icardNumberIndex, 11))
                     Exit For
                 End If
-                If icardNumberIndex - 1 < 37 Then
+                If icardNumberIndex - 1 < 38 Then
                     pdfFormFields03.SetField("SKMTOT", TaxArray(icardNumberIndex, 2))
                     pdfFormFields03.SetField("SKMTAX", TaxArray(icardNumberIndex, 3))
                     pdfFormFields03.SetField("SLITTAX", TaxArray(icardNumberIndex, 5))
@@ -354,7 +359,7 @@ Public Class TaxFormFiller
                     pdfFormFields03.SetField("STOTALDUE", TaxArray(icardNumberIndex, 11))
                     Exit For
                 End If
-                If icardNumberIndex - 1 < 55 Then
+                If icardNumberIndex - 1 < 56 Then
                     pdfFormFields04.SetField("SKMTOT", TaxArray(icardNumberIndex, 2))
                     pdfFormFields04.SetField("SKMTAX", TaxArray(icardNumberIndex, 3))
                     pdfFormFields04.SetField("SLITTAX", TaxArray(icardNumberIndex, 5))
@@ -535,8 +540,8 @@ Public Class TaxFormFiller
             End If
 
         Catch ex As Exception
-
-
+            ' A failed merge goes to the caller, which would otherwise open a stale or missing file.
+            Throw
         End Try
 
 
