@@ -36,7 +36,6 @@ Public Class Form1
             sArray1 = sArray(0).Split(CChar(vbTab))
             Dim FileAryEntries As Int64 = 12
 
-            Dim strLine As String
             ReDim strArray(FileAryJurisdiction, FileAryEntries)
 
             Dim i As Integer
@@ -45,8 +44,7 @@ Public Class Form1
 
             'Here I will be creating Array with inputed data from text file in SOLVETEC folder
             For i = 0 To FileAryJurisdiction 'rows, vertical
-                strLine = sArray(i)
-                sArray1 = strLine.Split(CChar(vbTab))
+                sArray1 = sArray(i).Split(CChar(vbTab))
 
                 For x = 0 To FileAryEntries 'collumns, horizontal
                     ' Rows with fewer than 13 fields leave their remaining cells Nothing instead
@@ -61,49 +59,49 @@ Public Class Form1
             ' after the final line break.
             strArray(i - 1, 1) = companyName
             strArray(i - 1, 2) = Period
-            Dim YearQuarterPeriod2 As String
+            Dim DueYear As String
 
-            Dim FirstMonth As String
-            Dim LastMonth As String
+            Dim QuarterEndMonth As String
+            Dim DueDay As String
 
-            Dim PreviousDocDate As String
-            Dim NextDocDate As String
-            Dim Year1 = Microsoft.VisualBasic.Right(Period, 4)
-            YearQuarterPeriod2 = Year1
+            Dim QuarterEndDay As String
+            Dim DueMonth As String
+            Dim PeriodYear = Microsoft.VisualBasic.Right(Period, 4)
+            DueYear = PeriodYear
             ' Period looks like "1Q2013": first character is the quarter, last four the year.
             Select Case Microsoft.VisualBasic.Left(Period, 1)
                 Case 1
-                    FirstMonth = "03"
-                    PreviousDocDate = "31"
-                    LastMonth = "30"
-                    NextDocDate = "04"
+                    QuarterEndMonth = "03"
+                    QuarterEndDay = "31"
+                    DueDay = "30"
+                    DueMonth = "04"
                 Case 2
-                    FirstMonth = "06"
-                    PreviousDocDate = "30"
-                    LastMonth = "31"
-                    NextDocDate = "07"
+                    QuarterEndMonth = "06"
+                    QuarterEndDay = "30"
+                    DueDay = "31"
+                    DueMonth = "07"
                 Case 3
-                    FirstMonth = "09"
-                    PreviousDocDate = "30"
-                    LastMonth = "31"
-                    NextDocDate = "10"
+                    QuarterEndMonth = "09"
+                    QuarterEndDay = "30"
+                    DueDay = "31"
+                    DueMonth = "10"
                 Case Else
-                    FirstMonth = "12"
-                    PreviousDocDate = "31"
-                    LastMonth = "31"
-                    NextDocDate = "01"
-                    YearQuarterPeriod2 = Format(CDbl(Year1) + 1, "0000")
+                    QuarterEndMonth = "12"
+                    QuarterEndDay = "31"
+                    DueDay = "31"
+                    DueMonth = "01"
+                    DueYear = Format(CDbl(PeriodYear) + 1, "0000")
             End Select
             ' For "1Q2013" with a month-first culture this gives 01/01/2013, 03/31/2013 and
             ' 04/30/2013; for "4Q2013" the last date moves into 2014.
             If Microsoft.VisualBasic.Left(CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern, 1) = "M" Then
-                strArray(i - 1, 3) = Format(CDbl(FirstMonth) - 2, "00") + "/01/" + Year1
-                strArray(i - 1, 4) = FirstMonth + "/" & PreviousDocDate + "/" + Year1
-                strArray(i - 1, 5) = NextDocDate + "/" + LastMonth + "/" + YearQuarterPeriod2
+                strArray(i - 1, 3) = Format(CDbl(QuarterEndMonth) - 2, "00") + "/01/" + PeriodYear
+                strArray(i - 1, 4) = QuarterEndMonth + "/" & QuarterEndDay + "/" + PeriodYear
+                strArray(i - 1, 5) = DueMonth + "/" + DueDay + "/" + DueYear
             Else
-                strArray(i - 1, 3) = "01" + "/" + Format(CDbl(FirstMonth) - 2, "00") + "/" + Year1
-                strArray(i - 1, 4) = PreviousDocDate + "/" + FirstMonth + "/" + Year1
-                strArray(i - 1, 5) = LastMonth + "/" + NextDocDate + "/" + YearQuarterPeriod2
+                strArray(i - 1, 3) = "01" + "/" + Format(CDbl(QuarterEndMonth) - 2, "00") + "/" + PeriodYear
+                strArray(i - 1, 4) = QuarterEndDay + "/" + QuarterEndMonth + "/" + PeriodYear
+                strArray(i - 1, 5) = DueDay + "/" + DueMonth + "/" + DueYear
             End If
 
             strArray(i - 1, 6) = FormRegistration
@@ -117,9 +115,9 @@ Public Class Form1
                 TextBox1.Text += Environment.NewLine
             Next i
         End If
-        Dim WorkingDir As New PrintToPDF.TaxFormFiller
+        Dim FormFiller As New PrintToPDF.TaxFormFiller
         ' When the data file is missing, the empty 2x2 array from the top is passed on.
-        WorkingDir.FillFormONIFTA(strArray)
+        FormFiller.FillFormONIFTA(strArray)
         Me.Close()
     End Sub
     Private Sub ComboBox1_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cbxProfiles.SelectedIndexChanged
@@ -139,12 +137,12 @@ Public Class Form1
             myDataPath = Microsoft.VisualBasic.Left(myDataPath, Microsoft.VisualBasic.Len(myDataPath) - 1)
         End While
 
-        Dim NewPrint = myDataPath
-        NewPrint = Microsoft.VisualBasic.Right(NewPrint, Microsoft.VisualBasic.Len(NewPrint) - Microsoft.VisualBasic.InStrRev(NewPrint, "\")).ToString
+        Dim ReportFileName = myDataPath
+        ReportFileName = Microsoft.VisualBasic.Right(ReportFileName, Microsoft.VisualBasic.Len(ReportFileName) - Microsoft.VisualBasic.InStrRev(ReportFileName, "\"))
         ' The file name must look like company_period_..., with at least two underscores.
-        cbxProfiles.Text = Microsoft.VisualBasic.Left(NewPrint, Microsoft.VisualBasic.InStr(NewPrint, "_") - 1).ToString
-        Dim temp2 = Microsoft.VisualBasic.Right(NewPrint, Microsoft.VisualBasic.Len(NewPrint) - Microsoft.VisualBasic.InStr(NewPrint, "_"))
-        cbxRateTables.Text = Microsoft.VisualBasic.Left(temp2, Microsoft.VisualBasic.InStr(temp2, "_") - 1).ToString
+        cbxProfiles.Text = Microsoft.VisualBasic.Left(ReportFileName, Microsoft.VisualBasic.InStr(ReportFileName, "_") - 1)
+        Dim NameAfterCompany = Microsoft.VisualBasic.Right(ReportFileName, Microsoft.VisualBasic.Len(ReportFileName) - Microsoft.VisualBasic.InStr(ReportFileName, "_"))
+        cbxRateTables.Text = Microsoft.VisualBasic.Left(NameAfterCompany, Microsoft.VisualBasic.InStr(NameAfterCompany, "_") - 1)
 
         Me.Text = myDataPath
         ' The report is run and the form closed straight from Load, without waiting for a click.
