@@ -17,26 +17,26 @@ Public Class TaxFormFiller
     Public Sub FillFormf2290(ByVal companyName As Object)
         Dim destinationFolder As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase)
         Dim sPDFTemplate, sPDFOut As String
-        Dim pdfReader17 As iTextSharp.text.pdf.PdfReader
-        Dim pdfStamper17 As iTextSharp.text.pdf.PdfStamper
-        Dim pdfFormFields17 As iTextSharp.text.pdf.AcroFields
+        Dim pdfReader As iTextSharp.text.pdf.PdfReader
+        Dim pdfStamper As iTextSharp.text.pdf.PdfStamper
+        Dim pdfFormFields As iTextSharp.text.pdf.AcroFields
 
         'setup stuff.
         sPDFTemplate = "C:\Users\Pribetia\Desktop\f2290.pdf"
         sPDFOut = "C:\Users\Pribetia\Documents\PDF Creator\PDF Generator_VB latest\Final_f2290.pdf"
-        pdfReader17 = New iTextSharp.text.pdf.PdfReader(sPDFTemplate)
-        pdfStamper17 = New iTextSharp.text.pdf.PdfStamper(pdfReader17, New FileStream(sPDFOut, FileMode.Create))
-        pdfFormFields17 = pdfStamper17.AcroFields
+        pdfReader = New iTextSharp.text.pdf.PdfReader(sPDFTemplate)
+        pdfStamper = New iTextSharp.text.pdf.PdfStamper(pdfReader, New FileStream(sPDFOut, FileMode.Create))
+        pdfFormFields = pdfStamper.AcroFields
 
         'The names of the text fields may be obtained by unzipping the PDF
         'and viewing the template file in Notepad. Look for the AcroFields.
 
-        pdfFormFields17.SetField("topmostSubform[0].Page2[0].TaxCompTableBody[0].Row15[0].Cell7[0]", "one")
-        Dim Failedf2290 As String = "f2290 Completed for " & pdfFormFields17.GetField("f1_09(0)") & " " & pdfFormFields17.GetField("f1_10(0)")
+        pdfFormFields.SetField("topmostSubform[0].Page2[0].TaxCompTableBody[0].Row15[0].Cell7[0]", "one")
+        Dim Completedf2290 As String = "f2290 Completed for " & pdfFormFields.GetField("f1_09(0)") & " " & pdfFormFields.GetField("f1_10(0)")
 
         'Close out the PDF.
-        pdfStamper17.FormFlattening = True
-        pdfStamper17.Close()
+        pdfStamper.FormFlattening = True
+        pdfStamper.Close()
 
     End Sub
 
@@ -60,7 +60,7 @@ Public Class TaxFormFiller
         Kill(destinationFolder & "\" & TaxArray(UBound(TaxArray), 1) & "\" & TaxArray(UBound(TaxArray), 2) & "\" & TaxArray(UBound(TaxArray), 1) & "_" & TaxArray(UBound(TaxArray), 2) & "_Ontario5.pdf")
         On Error GoTo 0
 
-        Dim sPDFTemplate01, sPDFTemplate02, sPDFTemplate03, sPDFTemplate04, sPDFTemplate05, sPDFOut01, sPDFOut02, sPDFOut03, sPDFOut04, sPDFOut05, push As String    'ON
+        Dim sPDFTemplate01, sPDFTemplate02, sPDFTemplate03, sPDFTemplate04, sPDFTemplate05, sPDFOut01, sPDFOut02, sPDFOut03, sPDFOut04, sPDFOut05, sRowName As String    'ON
         Dim pdfReader01, pdfReader02, pdfReader03, pdfReader04, pdfReader05 As iTextSharp.text.pdf.PdfReader
         Dim pdfStamper01, pdfStamper02, pdfStamper03, pdfStamper04, pdfStamper05 As iTextSharp.text.pdf.PdfStamper
         Dim pdfFormFields01, pdfFormFields02, pdfFormFields03, pdfFormFields04, pdfFormFields05 As iTextSharp.text.pdf.AcroFields
@@ -197,11 +197,11 @@ Public Class TaxFormFiller
 
         'Fill Fields Page 2 (Main)
         For icardNumberIndex = 2 To UBound(TaxArray)
-            push = TaxArray(icardNumberIndex, 0)
+            sRowName = TaxArray(icardNumberIndex, 0)
             ' The first row whose column 0 ends with "Totals" fills the sum section of the page
             ' the list has reached (a full page keeps its own totals), then ends the loop. It must
             ' therefore follow all jurisdiction rows.
-            If Not push.EndsWith("Totals") Then
+            If Not sRowName.EndsWith("Totals") Then
                 If icardNumberIndex - 1 < 19 Then
                     pdfFormFields02.SetField("FT" & icardNumberIndex - 1, "D")
                     ' The jurisdiction code is the last two characters of column 0.
@@ -551,18 +551,18 @@ Public Class TaxFormFiller
     ''' SetField needs. Each call appends the path to Text again.
     ''' </summary>
     Sub ListFieldNamesFormONIFTA()
-        Dim destinationFolder As String = "C:\Users\Pribetia\Documents\My Fuel Tax Forms\ON Page 2a.pdf"
-        Text += " - " & destinationFolder
+        Dim sPDFTemplate As String = "C:\Users\Pribetia\Documents\My Fuel Tax Forms\ON Page 2a.pdf"
+        Text += " - " & sPDFTemplate
         ' Create a reader object.
-        Dim pdf As New iTextSharp.text.pdf.PdfReader(destinationFolder)
+        Dim pdf As New iTextSharp.text.pdf.PdfReader(sPDFTemplate)
         ' Create a StringBuilder object.
         Dim sb As New StringBuilder()
         ' Fields maps each field name to its item.
-        Dim myDict As KeyValuePair(Of String, iTextSharp.text.pdf.AcroFields.Item)
+        Dim fieldEntry As KeyValuePair(Of String, iTextSharp.text.pdf.AcroFields.Item)
         'Iterate through all fields.
-        For Each myDict In pdf.AcroFields.Fields
+        For Each fieldEntry In pdf.AcroFields.Fields
             'List the field name.
-            sb.Append(myDict.Key.ToString() + System.Environment.NewLine)
+            sb.Append(fieldEntry.Key + System.Environment.NewLine)
         Next
         textBox1.Text = sb.ToString()
         textBox1.SelectionStart = 0
@@ -573,18 +573,18 @@ Public Class TaxFormFiller
     ''' Same listing for the federal form, shown in textBox1 with the caret at the start.
     ''' </summary>
     Sub ListFieldNamesf2290()
-        Dim destinationFolder As String = "C:\Users\Pribetia\Desktop\f2290.pdf"
-        Text += " - " & destinationFolder
+        Dim sPDFTemplate As String = "C:\Users\Pribetia\Desktop\f2290.pdf"
+        Text += " - " & sPDFTemplate
         ' Create a reader object.
-        Dim pdf As New iTextSharp.text.pdf.PdfReader(destinationFolder)
+        Dim pdf As New iTextSharp.text.pdf.PdfReader(sPDFTemplate)
         ' Create a StringBuilder object.
         Dim sb As New StringBuilder()
         ' Fields maps each field name to its item.
-        Dim myDict As KeyValuePair(Of String, iTextSharp.text.pdf.AcroFields.Item)
+        Dim fieldEntry As KeyValuePair(Of String, iTextSharp.text.pdf.AcroFields.Item)
         'Iterate through all fields.
-        For Each myDict In pdf.AcroFields.Fields
+        For Each fieldEntry In pdf.AcroFields.Fields
             'List the field name.
-            sb.Append(myDict.Key.ToString() + System.Environment.NewLine)
+            sb.Append(fieldEntry.Key + System.Environment.NewLine)
         Next
         textBox1.Text = sb.ToString()
         textBox1.SelectionStart = 0
